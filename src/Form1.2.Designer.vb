@@ -1,0 +1,49 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents lbltimeoutsendrecv As Label
+    Friend WithEvents txttimeoutsendrecv As TextBox
+    Friend WithEvents Panel2 As Panel
+    Friend WithEvents lblsendrecvtrans As Label
+    Friend WithEvents optallsend As RadioButton
+    Friend WithEvents optinsertsend As RadioButton
+    Friend WithEvents btnsend As Button
+    Friend WithEvents btnrecv As Button
+    Friend WithEvents Panel1 As Panel
+    Friend WithEvents lblsendrecvdef As Label
+    Friend WithEvents optallrecv As RadioButton
+    Friend WithEvents optinsertrecv As RadioButton
+    Friend WithEvents chkrecvmaindet As CheckBox
+    Friend WithEvents txtmsgrecv As TextBox
+    Friend WithEvents Timersend As Timer
+    Friend WithEvents txtmsgsend As TextBox
+    Friend WithEvents chkautosend As CheckBox
+    Friend WithEvents lblinterevalrecv As Label
+    Friend WithEvents txtinterevalrecv As TextBox
+    Friend WithEvents chkautorcv As CheckBox
+    Friend WithEvents Timerrecv As Timer
+    Friend WithEvents chkrecvupdatemain As CheckBox
+    Friend WithEvents chkusebulkrecv As CheckBox
+    Friend WithEvents lblnumupdatedversion As Label
+    Friend WithEvents cmdsaveopt As Button
+    Friend WithEvents btnrecvconfig As Button
+    Friend WithEvents chkrcvdatebranch As CheckBox
+    Friend WithEvents chk_recv_users As CheckBox
+    Friend WithEvents txtmsg As TextBox
+    Friend WithEvents chkupdaterecv As CheckBox
+    Friend WithEvents chkupdatesend As CheckBox
+    Friend WithEvents chksenddatebranch As CheckBox
+    Friend WithEvents lblinterevalsend As Label
+    Friend WithEvents txtinterevalsend As TextBox
+    Friend WithEvents idbranch As Label
+    Friend WithEvents btndelperson As Button
+    Friend WithEvents idprogramitems As Label
+    Friend WithEvents btnupdatepersonglobal As Button
+    Friend WithEvents iduser As Label
+    Friend WithEvents Label1 As Label
+    Friend WithEvents Label2 As Label
+    Friend WithEvents Label3 As Label
+    Friend WithEvents chksaleonly As CheckBox
+    Friend WithEvents btndelexportedfldinsanf As Button
+    Friend WithEvents btnlastinvoinserver As Button
+End Class
