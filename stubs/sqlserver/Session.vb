@@ -144,7 +144,7 @@ Public Class Session
             Bytes(BitConverter.GetBytes(0)) : U16(9)
             Select Case c.Kind
                 Case Kind.Int4 : B(&H26) : B(4)
-                Case Kind.Int8 : B(&H26) : B(8)
+                Case Kind.Int8, Kind.BitsAsNumber : B(&H26) : B(8)
                 Case Kind.Bit : B(&H68) : B(1)
                 Case Kind.Float : B(&H6D) : B(8)
                 Case Kind.Decimal : B(&H6A) : B(17) : B(38) : B(c.Scale)
@@ -169,6 +169,14 @@ Public Class Session
                 Case Kind.Int4 : B(4) : Bytes(BitConverter.GetBytes(Convert.ToInt32(v)))
                 Case Kind.Int8 : B(8) : Bytes(BitConverter.GetBytes(Convert.ToInt64(v)))
                 Case Kind.Bit : B(1) : B(If(Convert.ToUInt64(v) <> 0UL, 1, 0))
+                Case Kind.BitsAsNumber
+                    Dim raw = CType(v, Byte()), number = 0L
+                    If raw.All(Function(x) x >= 48 AndAlso x <= 57) Then
+                        number = Long.Parse(Encoding.ASCII.GetString(raw))
+                    Else
+                        For Each x In raw : number = (number << 8) Or x : Next
+                    End If
+                    B(8) : Bytes(BitConverter.GetBytes(number))
                 Case Kind.Float : B(8) : Bytes(BitConverter.GetBytes(Convert.ToDouble(v)))
                 Case Kind.Decimal
                     Dim d = SqlDecimal.ConvertToPrecScale(New SqlDecimal(Convert.ToDecimal(v)), 38, c.Scale)
@@ -368,6 +376,8 @@ Public Enum Kind
     DateTime
     NVarchar
     Binary
+    ''' <summary>MariaDB gives a bit column beside a number (UNION) as VARBINARY, where SQL Server gives int.</summary>
+    BitsAsNumber
 End Enum
 
 ''' <summary>A result column as TDS describes it, taken from MariaDB's column type.</summary>
@@ -395,6 +405,8 @@ Public Class Column
                 c.Scale = If(schema(i).NumericScale, 0)
             ElseIf type Is GetType(DateTime) Then
                 c.Kind = Kind.DateTime
+            ElseIf type Is GetType(Byte()) AndAlso If(schema(i).ColumnSize, 9) <= 8 Then
+                c.Kind = Kind.BitsAsNumber
             ElseIf type Is GetType(Byte()) Then
                 c.Kind = Kind.Binary
             End If
