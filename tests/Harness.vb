@@ -51,14 +51,15 @@ Public Class Harness
         Application.DoEvents()
     End Sub
 
-    ''' <summary>Runs an action that raises a modal message box, closes the box and returns its text.</summary>
+    ''' <summary>Runs an action that raises a modal message box, closes the box and returns the texts it holds.</summary>
     Public Shared Function CloseMessageBox(action As Action) As String
         Dim text As String = Nothing
         Dim timer As New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    For Each open As Form In Application.OpenForms
                                        If Not TypeOf open Is Form1 Then
-                                           text = String.Join(" ", open.Controls.Cast(Of Control).Select(Function(c) c.Text))
+                                           text = String.Join(" ", open.GetType().GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).
+                                               Where(Function(f) f.FieldType Is GetType(String)).Select(Function(f) f.GetValue(open)))
                                            timer.Stop()
                                            open.Close()
                                            Exit For
