@@ -51,6 +51,12 @@ Public Class Harness
         Application.DoEvents()
     End Sub
 
+    ''' <summary>A check box ticked or unticked by the mouse: the click changes it, then MouseUp comes.</summary>
+    Public Shared Sub Tick(box As CheckBox, value As Boolean)
+        box.Checked = value
+        GetType(Control).GetMethod("OnMouseUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(box, {New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0)})
+    End Sub
+
     ''' <summary>Runs an action that raises a modal message box, closes the box and returns the texts it holds.</summary>
     Public Shared Function CloseMessageBox(action As Action) As String
         Dim text As String = Nothing

@@ -30,6 +30,21 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
+    Public Sub AutoReceiveRunsOnTheTimerAndStopsWhenUnticked()
+        Harness.Exec(Head, "INSERT INTO kind (idkind, fkind) VALUES (10, 'drinks')")
+        Dim form = h.Start()
+        form.Timerrecv.Interval = 100
+        Harness.Tick(form.chkautorcv, True)
+        Dim until = DateTime.Now.AddSeconds(20)
+        While form.txtmsgrecv.Text <> form.btnrecv.Text AndAlso DateTime.Now < until
+            Application.DoEvents()
+        End While
+        Assert.Equal("10", Harness.Ids(Branch, "kind", "idkind"))
+        Harness.Tick(form.chkautorcv, False)
+        Assert.False(form.Timerrecv.Enabled)
+    End Sub
+
+    <Fact>
     Public Sub UpdatesOfNamesAndOptionsFollowTheirBoxes()
         For Each db In {Branch, Head}
             Dim word = If(db = Branch, "old", "new")

@@ -92,9 +92,9 @@ Public Class SendTests
     Public Sub AutoSendRunsOnTheTimerUntilUnticked()
         BranchRows()
         Dim form = h.Start()
-        form.chkautosend.Checked = True
         form.Timersend.Interval = 100
-        form.Timersend.Enabled = True
+        Harness.Tick(form.chkautosend, True)
+        Assert.True(form.Timersend.Enabled)
         Dim until = DateTime.Now.AddSeconds(20)
         While form.txtmsgsend.Text <> form.btnsend.Text AndAlso DateTime.Now < until
             Application.DoEvents()
