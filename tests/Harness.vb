@@ -3,11 +3,11 @@ Imports System.Reflection
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Runs Form1 as the program does: settings in a lower-case folder whose path holds
+''' The base of the job tests. It runs Form1 as the program does: settings in a lower-case folder whose path holds
 ''' "autosendtoserver", that folder as the working folder, the form shown and its controls used.
 ''' The branch's and the head office's databases are read and laid straight in MariaDB.
 ''' </summary>
-Public Class Harness
+Public MustInherit Class Harness
     Implements IDisposable
 
     Public Const Branch As String = "ready902melrario"
@@ -49,6 +49,14 @@ Public Class Harness
     Public Shared Sub DoubleClick(control As Control)
         GetType(Control).GetMethod("OnDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
         Application.DoEvents()
+    End Sub
+
+    ''' <summary>Lets the form work (its timers tick) until a condition holds or the seconds pass.</summary>
+    Public Shared Sub WaitUntil(condition As Func(Of Boolean), seconds As Integer)
+        Dim until = DateTime.Now.AddSeconds(seconds)
+        While Not condition() AndAlso DateTime.Now < until
+            Application.DoEvents()
+        End While
     End Sub
 
     ''' <summary>A check box ticked or unticked by the mouse: the click changes it, then MouseUp comes.</summary>

@@ -1,16 +1,11 @@
 Imports System.Reflection
 
 Public Class SettingsTests
-    Implements IDisposable
-    Private ReadOnly h As New Harness()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        h.Dispose()
-    End Sub
+    Inherits Harness
 
     <Fact>
     Public Sub SavedOptionsAreReadBackByTheNextStart()
-        Dim form = h.Start()
+        Dim form = Start()
         form.chkrecvmaindet.Checked = True
         form.optallsend.Checked = True
         form.chkupdatesend.Checked = True
@@ -18,11 +13,11 @@ Public Class SettingsTests
         form.txtinterevalrecv.Text = "90"
         form.txttimeoutsendrecv.Text = "150"
         form.txtinterevalsend.Text = "120"
-        Dim message = Harness.CloseMessageBox(Sub() Harness.Click(form.cmdsaveopt))
+        Dim message = CloseMessageBox(Sub() Click(form.cmdsaveopt))
         Assert.Contains(form.cmdsaveopt.Text, message)
-        Dim lines = File.ReadAllLines(Path.Combine(h.Folder, "optautosendtoserver"))
+        Dim lines = File.ReadAllLines(Path.Combine(Folder, "optautosendtoserver"))
         Assert.Equal({form.chkrecvmaindet.Text, "1", form.chkrecvupdatemain.Text, "0"}, lines.Take(4))
-        Dim again = h.Start()
+        Dim again = Start()
         Assert.Equal({True, False, True, True, True}, {again.chkrecvmaindet.Checked, again.chkrecvupdatemain.Checked, again.optallsend.Checked, again.chkupdatesend.Checked, again.chksaleonly.Checked})
         Assert.Equal({"90", "150", "120"}, {again.txtinterevalrecv.Text, again.txttimeoutsendrecv.Text, again.txtinterevalsend.Text})
         Assert.Equal({90000, 120000}, {again.Timerrecv.Interval, again.Timersend.Interval})
@@ -30,7 +25,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub IntervalsUnderSixtySecondsOrNotNumbersBecomeSixty()
-        Dim form = h.Start()
+        Dim form = Start()
         form.txtinterevalrecv.Text = "5"
         form.txtinterevalsend.Text = "abc"
         For Each box In {form.txtinterevalrecv, form.txtinterevalsend}
@@ -42,7 +37,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub EscClearsTheThreeMessageBoxes()
-        Dim form = h.Start()
+        Dim form = Start()
         form.txtmsgrecv.Text = "a" : form.txtmsgsend.Text = "b" : form.txtmsg.Text = "c"
         GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {New KeyEventArgs(Keys.Escape)})
         Assert.Equal("", form.txtmsgrecv.Text & form.txtmsgsend.Text & form.txtmsg.Text)
