@@ -59,8 +59,9 @@ Public Class Batch
                 Else
                     Run(s, doneToken)
                 End If
-            Catch ex As Exception When TypeOf ex Is SqlError OrElse TypeOf ex Is MySqlException
-                Dim e = If(TypeOf ex Is SqlError, CType(ex, SqlError), Translate(CType(ex, MySqlException), target))
+            Catch ex As Exception
+                Dim e = If(TypeOf ex Is SqlError, CType(ex, SqlError),
+                           If(TypeOf ex Is MySqlException, Translate(CType(ex, MySqlException), target), New SqlError(50000, 16, ex.Message)))
                 If catchAt >= 0 Then
                     i = catchAt
                     catchAt = -1

@@ -39,6 +39,8 @@ Public Class Session
                 Flush()
             Loop
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
+        Catch ex As Exception
+            Console.WriteLine(ex)
         Finally
             If Connection IsNot Nothing Then Connection.Dispose()
             client.Close()
@@ -458,48 +460,34 @@ Public Class Reader
         Return part
     End Function
 
+    ''' <summary>The types that Session writes, as a bulk load sends them back, and nvarchar for RPC.</summary>
     Public Function TypeInfo() As TypeInfo
         Dim t As New TypeInfo With {.Type = CByte(Byte1())}
         Select Case t.Type
-            Case &H26, &H68, &H6D, &H6F, &H24 : t.Length = Byte1()
+            Case &H26, &H68, &H6D, &H6F : t.Length = Byte1()
             Case &H6A, &H6C : t.Length = Byte1() : Byte1() : t.Scale = Byte1()
-            Case &HE7, &HEF, &HA7, &HAF : t.Length = U16() : Skip(5)
-            Case &HA5, &HAD : t.Length = U16()
-            Case &H63, &H23 : Skip(4) : Skip(5)
-            Case &H38 : t.Length = 4
-            Case &H7F : t.Length = 8
-            Case &H32, &H30 : t.Length = 1
-            Case &H34 : t.Length = 2
-            Case &H3E, &H3D : t.Length = 8
-            Case &H3B : t.Length = 4
+            Case &HE7 : t.Length = U16() : Skip(5)
+            Case &HA5 : t.Length = U16()
         End Select
         Return t
     End Function
 
     Public Function Value(t As TypeInfo) As Object
         Select Case t.Type
-            Case &H38, &H7F, &H32, &H30, &H34, &H3E, &H3D, &H3B
-                Return Number(t.Type, Take(t.Length))
-            Case &H26, &H68, &H6D, &H6F, &H24, &H6A, &H6C
+            Case &H26, &H68, &H6D, &H6F, &H6A, &H6C
                 Dim length = Byte1()
                 If length = 0 Then Return DBNull.Value
                 Dim raw = Take(length)
-                If t.Type = &H26 Then Return Number(If(length = 8, &H7F, If(length = 4, &H38, If(length = 2, &H34, &H30))), raw)
-                If t.Type = &H68 Then Return raw(0) <> 0
-                If t.Type = &H6D Then Return If(length = 4, CDbl(BitConverter.ToSingle(raw, 0)), BitConverter.ToDouble(raw, 0))
-                If t.Type = &H24 Then Return New Guid(raw)
-                If t.Type = &H6F Then
-                    If length = 4 Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(raw, 0)).AddMinutes(BitConverter.ToUInt16(raw, 2))
-                    Return Number(&H3D, raw)
-                End If
+                Select Case t.Type
+                    Case &H26 : Return If(length = 8, BitConverter.ToInt64(raw, 0), If(length = 4, BitConverter.ToInt32(raw, 0), If(length = 2, BitConverter.ToInt16(raw, 0), CInt(raw(0)))))
+                    Case &H68 : Return raw(0) <> 0
+                    Case &H6D : Return If(length = 4, CDbl(BitConverter.ToSingle(raw, 0)), BitConverter.ToDouble(raw, 0))
+                    Case &H6F : Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(raw, 0)).AddMilliseconds(Math.Round(BitConverter.ToInt32(raw, 4) / 0.3))
+                End Select
                 Dim magnitude(15) As Byte
                 Array.Copy(raw, 1, magnitude, 0, length - 1)
                 Return New SqlDecimal(38, CByte(t.Scale), raw(0) = 1, BitConverter.ToInt32(magnitude, 0), BitConverter.ToInt32(magnitude, 4),
                                       BitConverter.ToInt32(magnitude, 8), BitConverter.ToInt32(magnitude, 12)).Value
-            Case &H63, &H23
-                Dim length = BitConverter.ToInt32(Take(4), 0)
-                If length < 0 Then Return DBNull.Value
-                Return Encoding.Unicode.GetString(Take(length))
             Case Else
                 Dim raw As Byte()
                 If t.Length = &HFFFF Then
@@ -517,23 +505,8 @@ Public Class Reader
                     If length = &HFFFF Then Return DBNull.Value
                     raw = Take(length)
                 End If
-                If t.Type = &HE7 OrElse t.Type = &HEF Then Return Encoding.Unicode.GetString(raw)
-                If t.Type = &HA7 OrElse t.Type = &HAF Then Return Encoding.Latin1.GetString(raw)
+                If t.Type = &HE7 Then Return Encoding.Unicode.GetString(raw)
                 Return raw
-        End Select
-    End Function
-
-    Private Shared Function Number(type As Integer, raw As Byte()) As Object
-        Select Case type
-            Case &H38 : Return BitConverter.ToInt32(raw, 0)
-            Case &H7F : Return BitConverter.ToInt64(raw, 0)
-            Case &H34 : Return CInt(BitConverter.ToInt16(raw, 0))
-            Case &H30 : Return CInt(raw(0))
-            Case &H32 : Return raw(0) <> 0
-            Case &H3E : Return BitConverter.ToDouble(raw, 0)
-            Case &H3B : Return CDbl(BitConverter.ToSingle(raw, 0))
-            Case Else
-                Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(raw, 0)).AddMilliseconds(Math.Round(BitConverter.ToInt32(raw, 4) / 0.3))
         End Select
     End Function
 End Class
