@@ -86,28 +86,27 @@ Public MustInherit Class Harness
         Return text
     End Function
 
-    Private Shared Function Open(db As String) As MySqlConnection
+    ''' <summary>A command on its own connection to a database, its values as parameters: name, value, name, value…</summary>
+    Private Shared Function Command(db As String, sql As String, values As Object()) As MySqlCommand
         Dim connection As New MySqlConnection("Server=127.0.0.1;User ID=sqlstandin;Password=sqlstandin;Database=" & db)
         connection.Open()
-        Return connection
+        Dim result As New MySqlCommand(sql, connection)
+        For i = 0 To values.Length - 1 Step 2
+            result.Parameters.AddWithValue(CStr(values(i)), values(i + 1))
+        Next
+        Return result
     End Function
 
     ''' <summary>Runs SQL with its values as parameters: name, value, name, value…</summary>
     Public Shared Sub Exec(db As String, sql As String, ParamArray values As Object())
-        Using connection = Open(db), command As New MySqlCommand(sql, connection)
-            For i = 0 To values.Length - 1 Step 2
-                command.Parameters.AddWithValue(CStr(values(i)), values(i + 1))
-            Next
+        Using command = Harness.Command(db, sql, values), connection = command.Connection
             command.ExecuteNonQuery()
         End Using
     End Sub
 
     Public Shared Function Rows(db As String, sql As String, ParamArray values As Object()) As List(Of Object())
         Dim result As New List(Of Object())
-        Using connection = Open(db), command As New MySqlCommand(sql, connection)
-            For i = 0 To values.Length - 1 Step 2
-                command.Parameters.AddWithValue(CStr(values(i)), values(i + 1))
-            Next
+        Using command = Harness.Command(db, sql, values), connection = command.Connection
             Using reader = command.ExecuteReader()
                 While reader.Read()
                     Dim row(reader.FieldCount - 1) As Object

@@ -229,6 +229,7 @@ Public Class Batch
                 args(m.Groups(1).Value) = v
             End If
         Next
+        Dim missing = Function(server As String) New SqlError(15015, 16, "The server '" & server & "' does not exist. Use sp_helpserver to show available servers.")
         Select Case name
             Case "sp_addlinkedserver"
                 Dim server = CStr(args("@server"))
@@ -236,11 +237,11 @@ Public Class Batch
                 LinkedServers(server) = Convert.ToString(args.GetValueOrDefault("@datasrc"))
             Case "sp_addlinkedsrvlogin"
                 Dim server = CStr(args("@rmtsrvname"))
-                If Not LinkedServers.ContainsKey(server) Then Throw New SqlError(15015, 16, "The server '" & server & "' does not exist. Use sp_helpserver to show available servers.")
+                If Not LinkedServers.ContainsKey(server) Then Throw missing(server)
             Case "sp_dropserver"
                 Dim server = CStr(args("@server"))
                 Dim removed As String = Nothing
-                If Not LinkedServers.TryRemove(server, removed) Then Throw New SqlError(15015, 16, "The server '" & server & "' does not exist. Use sp_helpserver to show available servers.")
+                If Not LinkedServers.TryRemove(server, removed) Then Throw missing(server)
             Case Else
                 Throw New SqlError(2812, 16, "Could not find stored procedure '" & name & "'.")
         End Select
