@@ -10,7 +10,7 @@ Partial Public Class Form1
     ''' </summary>
     Public Sub send()
         Using connection As New System.Data.SqlClient.SqlConnection(localcomp)
-
+            Try
             connection.Open()
             Dim command As SqlCommand = connection.CreateCommand
             ' 300 seconds is the default. Numeric text in the timeout box replaces it and is read
@@ -20,7 +20,6 @@ Partial Public Class Form1
                 command.CommandTimeout = txttimeoutsendrecv.Text
             End If
 
-            Try
                 command.Connection = connection
                 Dim mstr As String = ""
                 '1 bank
@@ -436,7 +435,7 @@ WHERE src.idprogramitems = @idprogramitems
     Private Sub btndelperson_Click(sender As Object, e As EventArgs) Handles btndelperson.Click
         txtmsgrecv.Text = ""
         Using connection As New System.Data.SqlClient.SqlConnection(localcomp)
-
+            Try
             connection.Open()
             Dim command As SqlCommand = connection.CreateCommand
             command.CommandTimeout = 300
@@ -444,7 +443,6 @@ WHERE src.idprogramitems = @idprogramitems
                 command.CommandTimeout = txttimeoutsendrecv.Text
             End If
 
-            Try
                 command.Connection = connection
                 Dim mstr As String = ""
                 ' The local delete filters on branch only. Rows of every program item that belong
@@ -477,7 +475,7 @@ delete from person where idbranch<>@idbranch
         End Using
         'تكملة الإرسال عند إزالة idبرنامج
         Using connection As New System.Data.SqlClient.SqlConnection(localcomp)
-
+            Try
             connection.Open()
             Dim command As SqlCommand = connection.CreateCommand
             command.CommandTimeout = 300
@@ -485,7 +483,6 @@ delete from person where idbranch<>@idbranch
                 command.CommandTimeout = txttimeoutsendrecv.Text
             End If
 
-            Try
                 command.Connection = connection
                 Dim mstr As String = ""
                 ' The remote delete is limited to this program item and this branch, so other
@@ -536,7 +533,7 @@ delete from @mdffrom.dbo.person where idprogramitems=@idprogramitems and idbranc
         End If
         txtmsgrecv.Text = ""
         Using connection As New System.Data.SqlClient.SqlConnection(localcomp)
-
+            Try
             connection.Open()
             Dim command As SqlCommand = connection.CreateCommand
             command.CommandTimeout = 300
@@ -544,7 +541,6 @@ delete from @mdffrom.dbo.person where idprogramitems=@idprogramitems and idbranc
                 command.CommandTimeout = txttimeoutsendrecv.Text
             End If
 
-            Try
                 command.Connection = connection
                 '----------------------
                 Dim mstr As String = ""
@@ -564,7 +560,7 @@ UPDATE person
        fglobal=1
       
       From @mdffrom.dbo.person fromperson
-	  inner JOIN @mdffrom.dbo.person toperson ON 
+	  inner JOIN person toperson ON 
 	  toperson.idprogramitems=fromperson.idprogramitems AND toperson.idbranch=fromperson.idbranch AND toperson.idperson=fromperson.idperson AND toperson.fperson=fromperson.fperson
 	  WHERE toperson.idprogramitems=@idprogramitems AND toperson.idbranch=@idbranch  
 
@@ -584,7 +580,7 @@ UPDATE mandob
        fexported=1
       
       From @mdffrom.dbo.mandob frommandob
-	  inner JOIN @mdffrom.dbo.mandob tomandob ON 
+	  inner JOIN mandob tomandob ON 
 	  tomandob.idprogramitems=frommandob.idprogramitems AND tomandob.idbranch=frommandob.idbranch AND tomandob.idmandob=frommandob.idmandob AND tomandob.fmandob=frommandob.fmandob
 	  WHERE tomandob.idprogramitems=@idprogramitems AND tomandob.idbranch=@idbranch  
 
@@ -608,7 +604,7 @@ UPDATE stor
        fexported=1
       
       From @mdffrom.dbo.stor fromstor
-	  inner JOIN @mdffrom.dbo.stor tostor ON 
+	  inner JOIN stor tostor ON 
 	  tostor.idprogramitems=fromstor.idprogramitems AND tostor.idbranch=fromstor.idbranch AND tostor.idstor=fromstor.idstor AND tostor.fstor=fromstor.fstor
 	  WHERE tostor.idprogramitems=@idprogramitems AND tostor.idbranch=@idbranch  
 
@@ -629,7 +625,7 @@ UPDATE cashstor
        fexported=1
       
       From @mdffrom.dbo.cashstor fromcashstor
-	  inner JOIN @mdffrom.dbo.cashstor tocashstor ON 
+	  inner JOIN cashstor tocashstor ON 
 	  tocashstor.idprogramitems=fromcashstor.idprogramitems AND tocashstor.idbranch=fromcashstor.idbranch AND tocashstor.idcashstor=fromcashstor.idcashstor AND tocashstor.fcashstor=fromcashstor.fcashstor
 	  WHERE tocashstor.idprogramitems=@idprogramitems AND tocashstor.idbranch=@idbranch  
 
@@ -651,7 +647,7 @@ UPDATE groupperson
        fexported=1
       
       From @mdffrom.dbo.groupperson fromgroupperson
-	  inner JOIN @mdffrom.dbo.groupperson togroupperson ON 
+	  inner JOIN groupperson togroupperson ON 
       togroupperson.idprogramitems=fromgroupperson.idprogramitems AND togroupperson.idbranch=fromgroupperson.idbranch AND togroupperson.idgroupperson=fromgroupperson.idgroupperson AND togroupperson.fgroupperson=fromgroupperson.fgroupperson
 	  WHERE togroupperson.idprogramitems=@idprogramitems AND togroupperson.idbranch=@idbranch  
 
@@ -674,7 +670,7 @@ UPDATE kindperson
        fexported=1
       
       From @mdffrom.dbo.kindperson fromkindperson
-	  inner JOIN @mdffrom.dbo.kindperson tokindperson ON 
+	  inner JOIN kindperson tokindperson ON 
 	  tokindperson.idprogramitems=fromkindperson.idprogramitems AND tokindperson.idbranch=fromkindperson.idbranch AND tokindperson.idkindperson=fromkindperson.idkindperson AND tokindperson.fkindperson=fromkindperson.fkindperson
 	  WHERE tokindperson.idprogramitems=@idprogramitems AND tokindperson.idbranch=@idbranch  
 

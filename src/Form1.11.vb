@@ -14,6 +14,7 @@ Partial Public Class Form1
                 txtmsgrecv.Text = "استخدم قاعدة بيانات الفرع وضع منفصل"
                 Exit Sub
             End If
+            txtmsgrecv.Text = ""
 
             Using consvr = New SqlConnection(remotecomp)
 
@@ -66,8 +67,8 @@ IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.extracode'
             txtmsgrecv.Text = ex.Message & " " & ex.Source
         End Try
 
-        ' The completion message appears only when the box is still empty, so any error text or
-        ' earlier content suppresses it.
+        ' The box is cleared before the drop, so the completion message appears only when no
+        ' error text was written.
         If txtmsgrecv.Text = "" Then txtmsgrecv.Text = "تمت عملية " & btndelexportedfldinsanf.Text
 
     End Sub
@@ -100,7 +101,8 @@ order by fdate desc
                 consvr.Open()
                 r = cmd.ExecuteReader()
 
-                ' With no matching invoice, txtmsgsend keeps its previous text.
+                ' With no matching invoice, txtmsgsend is left empty.
+                txtmsgsend.Text = ""
                 If r.HasRows Then
                     r.Read()
                     txtmsgsend.Text = btnlastinvoinserver.Text & " " & r("idno_s") & " " & r("fdate")

@@ -14,7 +14,7 @@ Partial Public Class Form1
             ' idprogramitems=4", and every branch below reuses this same filter.
             Dim sqlwhere As String = " where idprogramitems=" & Gidprogramitems
 
-            Dim conn As New SqlConnection(localcomp)
+            Using conn As New SqlConnection(localcomp)
             Dim Sql As String
 
             ' Each branch takes at most one row for one menu name of this edition. The UNION ALL
@@ -117,7 +117,7 @@ Partial Public Class Form1
                     If rd("mnuname") = "mnutransstor" Then mnutransstor = rd("mnuvis")
                     If rd("mnuname") = "mnuresturant" And Gidprogramitems = 4 Then
                         mnuresturant = rd("mnuvis")
-                    Else
+                    ElseIf rd("mnuname") = "mnuresturant" Then
                         If mnusadr = False Then mnusadr = rd("mnuvis")
                     End If
                     If rd("mnuname") = "mnuward" Then mnuward = rd("mnuvis")
@@ -132,6 +132,7 @@ Partial Public Class Form1
             conn.Close()
             conn.Dispose()
             rd.Close()
+            End Using
         Catch ex As Exception
             ' On any failure the message is shown and the method returns. Flags assigned before
             ' the failure keep their new values, and the rest keep their old ones.

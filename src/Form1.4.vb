@@ -99,7 +99,7 @@ Partial Public Class Form1
                             dele &= " delete sadr  " & " WHERE idprogramitems=@idprogramitems AND idbranch=@idbranch " & vbCrLf & "OPTION(RECOMPILE) "
 
 
-                            If mtab = "invo_return_s" Or mtab = "invo_return_w" And mtab = "invo_s" And mtab = "invo_w" Then
+                            If mtab = "invo_return_s" Or mtab = "invo_return_w" Or mtab = "invo_s" Or mtab = "invo_w" Then
                                 dele &= " delete editedinvo_s  " & " WHERE idprogramitems=@idprogramitems AND idbranch=@idbranch " & vbCrLf & "OPTION(RECOMPILE) "
                             End If
 
@@ -214,6 +214,7 @@ Partial Public Class Form1
                                 ' batches on the server while success stays False.
                                 bulkCopy.BatchSize = 10000
                                 bulkCopy.NotifyAfter = 5000
+                                bulkCopy.BulkCopyTimeout = mycomm.CommandTimeout
                                 bulkCopy.DestinationTableName = mtab
 
 

@@ -206,12 +206,12 @@ Partial Public Class Form1
             ' shown, but the later steps still run, and a later error overwrites the earlier
             ' message.
             Using con As New SqlClient.SqlConnection(localcomp)
+                Try
                 con.Open()
                 Dim com As SqlClient.SqlCommand = con.CreateCommand()
                 ' The default is 300 seconds. A numeric value in the timeout box replaces it.
                 com.CommandTimeout = 300
                 If IsNumeric(txttimeoutsendrecv.Text) Then com.CommandTimeout = txttimeoutsendrecv.Text
-                Try
                     com.Connection = con
                     Dim str As String
 
@@ -341,11 +341,11 @@ Partial Public Class Form1
             End Using
             '_______________________________________________________________________________________________________
             Using con As New SqlClient.SqlConnection(localcomp)
+                Try
                 con.Open()
                 Dim com As SqlClient.SqlCommand = con.CreateCommand()
                 com.CommandTimeout = 300
                 If IsNumeric(txttimeoutsendrecv.Text) Then com.CommandTimeout = txttimeoutsendrecv.Text
-                Try
                     com.Connection = con
                     Dim str As String
 
@@ -415,11 +415,11 @@ UPDATE mainunits SET
             End Using
             '_______________________________________________________________________________________________________
             Using con As New SqlClient.SqlConnection(localcomp)
+                Try
                 con.Open()
                 Dim com As SqlClient.SqlCommand = con.CreateCommand()
                 com.CommandTimeout = 300
                 If IsNumeric(txttimeoutsendrecv.Text) Then com.CommandTimeout = txttimeoutsendrecv.Text
-                Try
                     com.Connection = con
                     Dim str As String
 
@@ -460,11 +460,11 @@ WHERE f.fcodeunit IS NULL;
             End Using
             '_______________________________________________________________________________________________________
             Using con As New SqlClient.SqlConnection(localcomp)
+                Try
                 con.Open()
                 Dim com As SqlClient.SqlCommand = con.CreateCommand()
                 com.CommandTimeout = 300
                 If IsNumeric(txttimeoutsendrecv.Text) Then com.CommandTimeout = txttimeoutsendrecv.Text
-                Try
                     com.Connection = con
                     Dim str As String
 
@@ -582,7 +582,7 @@ UPDATE extracode SET
                 str = "EXEC sp_addlinkedserver @server = N'linkedtoserver', @srvproduct=N'', @provider=N'SQLNCLI11', @datasrc=@datasrc"
                 str = str.Replace("linkedtoserver", "linked" & mfrom)
                 com.CommandText = str
-                com.Parameters.AddWithValue("@datasrc", mipimportexport & "\" & mipimportexport)
+                com.Parameters.AddWithValue("@datasrc", mipimportexport & "\" & Gserverinstant)
                 com.ExecuteNonQuery()
                 ' The command is reused, so clearing keeps each statement limited to its own
                 ' parameters.

@@ -145,6 +145,7 @@ DBCC FREEPROCCACHE; "
                             Using bc = New SqlBulkCopy(connectiondest)
                                 bc.BatchSize = 10000
                                 bc.NotifyAfter = 5000
+                                bc.BulkCopyTimeout = command.CommandTimeout
                                 bc.DestinationTableName = mtab
 
                                 ' The table prefix is dropped so each mapping names the bare
@@ -165,6 +166,7 @@ DBCC FREEPROCCACHE; "
                         End Using
                     End Using
                 End Using
+                If Not mfldexport = "" Then
                 Using cn As SqlConnection = New SqlConnection(remotecomp)
                     cn.Open()
                     Dim sql = "update @mdbf set @mdbf." & mfldexport & "=1 FROM @mtab @leftjoin  " & mfromlimitfldid
@@ -180,6 +182,7 @@ DBCC FREEPROCCACHE; "
                     Dim command = New SqlCommand(sql, cn)
                     command.ExecuteNonQuery()
                 End Using
+                End If
             End If
 
         Catch ex As Exception
@@ -200,7 +203,7 @@ DBCC FREEPROCCACHE; "
     ''' </summary>
     Sub ment(mtab As String)
         Try
-            Dim connectiondest = New SqlConnection(localcomp)
+            Using connectiondest = New SqlConnection(localcomp)
             connectiondest.Open()
             Dim mcommand = connectiondest.CreateCommand
             mcommand.CommandTimeout = 300
@@ -274,6 +277,7 @@ DBCC FREEPROCCACHE; "
             sql = sql.Replace("@tab", mtab)
             mcommand.CommandText = sql
             mcommand.ExecuteNonQuery()
+            End Using
 
         Catch ex As Exception
             ' This replaces the message text, so the error appended by BulkCopyrecv is lost.
@@ -289,7 +293,7 @@ DBCC FREEPROCCACHE; "
 
 
         Try
-            Dim connectiondest = New SqlConnection(remotecomp)
+            Using connectiondest = New SqlConnection(remotecomp)
             connectiondest.Open()
             Dim mcommand = connectiondest.CreateCommand
             mcommand.CommandTimeout = 300
@@ -331,6 +335,7 @@ ALTER TABLE extracode ADD [fexported@idbranch] BIT NULL;
             mcommand.CommandText = mcommand.CommandText.Replace("@idbranch", Gidbranch)
 
             mcommand.ExecuteNonQuery()
+            End Using
             Return "ok"
         Catch ex As Exception
             ' A column that already exists is treated as success.
@@ -350,7 +355,7 @@ ALTER TABLE extracode ADD [fexported@idbranch] BIT NULL;
     Sub updateexportbranchfirsrowkind()
 
         Try
-            Dim connectiondest = New SqlConnection(remotecomp)
+            Using connectiondest = New SqlConnection(remotecomp)
             connectiondest.Open()
             Dim mcommand = connectiondest.CreateCommand
             mcommand.CommandTimeout = 300
@@ -367,6 +372,7 @@ update kind set [fexported@idbranch]=1 where idkind=1 or idkind>=61 and idkind<=
             mcommand.CommandText = mcommand.CommandText.Replace("@idbranch", Gidbranch)
 
             mcommand.ExecuteNonQuery()
+            End Using
 
         Catch ex As Exception
 

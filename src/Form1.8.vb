@@ -34,20 +34,19 @@ Partial Public Class Form1
         ' The connection is disposed at End Using on every path, including the early Exit Sub when
         ' createxportbranchremot fails.
         Using con = New SqlConnection(localcomp)
-
+            Try
             con.Open()
             Dim command As SqlCommand
 
             command = con.CreateCommand()
             ' The default is 300 seconds, and a numeric txttimeoutsendrecv replaces it, e.g. "90"
             ' gives 90 s. A value of 0 waits without limit. CInt rounds "1.5" to 2. A negative
-            ' value, or numeric text beyond Integer range, throws here, before the Try, so the
-            ' error is not shown in txtmsg.
+            ' value, or numeric text beyond Integer range, throws here, and the Catch shows the
+            ' error in txtmsg.
             command.CommandTimeout = 300
             If IsNumeric(txttimeoutsendrecv.Text) Then
                 command.CommandTimeout = CInt(txttimeoutsendrecv.Text)
             End If
-            Try
                 command.Connection = con
                 Dim strcmd As String = ""
                 If chkrcvdatebranch.Checked = True Then
@@ -580,7 +579,7 @@ WHERE NOT EXISTS (
                     ' @idprogramitems filter. Users that exist only locally are kept, because sec
                     ' itself is never deleted.
                     strcmd &= " 
-	  
+BEGIN TRY BEGIN TRANSACTION;
   	   UPDATE sec SET
        idperson=fromsec.idperson
       ,idkind=fromsec.idkind
@@ -603,17 +602,17 @@ WHERE NOT EXISTS (
       From @mdffrom.dbo.sec  fromsec	 
 	  inner JOIN sec ON sec.idprogramitems=fromsec.idprogramitems AND sec.idbranch=fromsec.idbranch AND sec.iduser=fromsec.iduser 
 "
-                    ' These DELETEs empty secbit, secmnu, secopt, bankuser and cashstoruser for
-                    ' every user and program. After the batch these tables hold only what the
-                    ' inserts below copy. If an insert fails after the DELETEs, those rows stay
-                    ' gone.
+                    ' These DELETEs clear in secbit, secmnu, secopt, bankuser and cashstoruser
+                    ' only the users whose rows the inserts below copy from the server. Other
+                    ' programs' rows and local users' rows stay. If an insert fails, the
+                    ' transaction is rolled back and the error reaches the Catch below.
                     strcmd &= "
 -- First, clear related security tables
-DELETE FROM secbit;
-DELETE FROM secmnu;
-DELETE FROM secopt;
-delete FROM bankuser
-delete FROM cashstoruser
+DELETE FROM secbit WHERE idprogramitems = @programitems AND EXISTS (SELECT 1 FROM @mdffrom.dbo.secbit AS s WHERE s.idprogramitems = secbit.idprogramitems AND s.idbranch = secbit.idbranch AND s.iduser = secbit.iduser);
+DELETE FROM secmnu WHERE idprogramitems = @programitems AND EXISTS (SELECT 1 FROM @mdffrom.dbo.secmnu AS s WHERE s.idprogramitems = secmnu.idprogramitems AND s.idbranch = secmnu.idbranch AND s.iduser = secmnu.iduser);
+DELETE FROM secopt WHERE idprogramitems = @programitems AND EXISTS (SELECT 1 FROM @mdffrom.dbo.secopt AS s WHERE s.idprogramitems = secopt.idprogramitems AND s.idbranch = secopt.idbranch AND s.iduser = secopt.iduser);
+delete FROM bankuser WHERE EXISTS (SELECT 1 FROM @mdffrom.dbo.bankuser AS s WHERE s.idprogramitems = bankuser.idprogramitems AND s.idbranch = bankuser.idbranch AND s.iduser = bankuser.iduser)
+delete FROM cashstoruser WHERE EXISTS (SELECT 1 FROM @mdffrom.dbo.cashstoruser AS s WHERE s.idprogramitems = cashstoruser.idprogramitems AND s.idbranch = cashstoruser.idbranch AND s.iduser = cashstoruser.iduser)
 
 -- Now insert new security records
 INSERT INTO dbo.sec (
@@ -672,8 +671,8 @@ WHERE s.idprogramitems = @idprogramitems
   );
 
 "
-                    ' Because the target tables were just emptied, the NOT EXISTS checks here
-                    ' match nothing. secbit, secmnu and secopt still copy only the current
+                    ' Because those users' rows were just cleared, the NOT EXISTS checks here
+                    ' match nothing for them. secbit, secmnu and secopt still copy only the current
                     ' @idprogramitems. cashstoruser and bankuser copy every server row.
                     strcmd &= " 
 
@@ -868,6 +867,12 @@ AND NOT EXISTS (
       AND t.idbranch = fromsecopt.idbranch
       AND t.iduser = fromsecopt.iduser
 );
+COMMIT TRANSACTION;
+END TRY
+BEGIN CATCH
+    ROLLBACK TRANSACTION;
+    THROW;
+END CATCH;
  "
 
                     If strcmd <> "" Then
@@ -877,6 +882,7 @@ AND NOT EXISTS (
                         strcmd = strcmd.Replace("@mdffrom", "linkedbtnrecv." & mdbimportexport)
                         strcmd = strcmd.Replace("@idprogramitems", CStr(Gidprogramitems))
                         strcmd = strcmd.Replace("@idbranch", CStr(Gidbranch))
+                        command.Parameters.AddWithValue("@programitems", Gidprogramitems)
                         command.CommandText = strcmd
                         ' Clearing strcmd here keeps the next run from starting with these
                         ' statements.

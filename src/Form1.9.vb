@@ -9,7 +9,7 @@ Partial Public Class Form1
     ''' </summary>
     Sub recv()
         Using sqlcn As New SqlConnection(localcomp)
-
+            Try
             sqlcn.Open()
             Dim comm As SqlCommand =
             sqlcn.CreateCommand()
@@ -17,11 +17,8 @@ Partial Public Class Form1
             ' the box is blank or not numeric.
             comm.CommandTimeout = 300
             If IsNumeric(txttimeoutsendrecv.Text) = True Then
-                ' This runs before the Try, so a value that passes IsNumeric but fails conversion
-                ' to Integer escapes recv without being logged.
                 comm.CommandTimeout = txttimeoutsendrecv.Text
             End If
-            Try
                 comm.Connection = sqlcn
 
                 Dim sqlstring As String = ""
@@ -453,8 +450,8 @@ WHERE NOT EXISTS (
                 ' neither deleted nor copied. Headers are inserted before lines, in the same order
                 ' as the deletes. Columns given as Null, such as iduser and idaccked, are not
                 ' carried over. If the CATCH runs, it rolls back the deletes so the old local
-                ' transfers remain. The error is not re-raised, so ExecuteNonQuery returns
-                ' normally and nothing reaches txtmsgrecv.
+                ' transfers remain, and THROW raises the error again so that it reaches
+                ' txtmsgrecv.
                 sqlstring = sqlstring & "
     BEGIN TRY
     BEGIN TRANSACTION;
@@ -702,6 +699,7 @@ END TRY
 
 BEGIN CATCH
     ROLLBACK TRANSACTION;
+    THROW;
 END CATCH;
 "
 

@@ -2442,3 +2442,15 @@ CREATE TABLE editedinvo_return_s (
   idprogramitems int NULL,
   idbranch int NULL
 );
+CREATE TABLE editedinvo_s (
+  idprogramitems int NULL,
+  idbranch int NULL
+);
+CREATE TABLE editedinvo_w (
+  idprogramitems int NULL,
+  idbranch int NULL
+);
+CREATE TABLE editedinvo_return_w (
+  idprogramitems int NULL,
+  idbranch int NULL
+);

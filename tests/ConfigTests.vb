@@ -12,6 +12,7 @@ Public Class ConfigTests
         Exec(Head, "INSERT INTO kind (idkind, fkind) VALUES (10, 'drinks')")
         Menus(Head, "mnukindperson")
         Menus(Branch, "mnudefstor")
+        Exec(Branch, "INSERT INTO secmnu (idprogramitems, idbranch, iduser, mnuname, mnuvis) VALUES (2, 2, 1, 'other program', 1), (1, 2, 9, 'local user', 1)")
         Exec(Branch, "INSERT INTO kindperson (idprogramitems, idbranch, idkindperson, fkindperson, fexported) VALUES (1, 2, 9, 'client', 0)")
         Dim form = Start()
         Click(form.btnrecvconfig)
@@ -19,10 +20,27 @@ Public Class ConfigTests
         Assert.Equal({"new", "third"}, Rows(Branch, "SELECT fbranch FROM branchmain ORDER BY idbranch").Select(Function(r) r(0)))
         Assert.Equal({"new", "second"}, Rows(Branch, "SELECT fstor FROM stor ORDER BY idstor").Select(Function(r) r(0)))
         Assert.Equal({"boss", "clerk"}, Rows(Branch, "SELECT fuser FROM sec ORDER BY iduser").Select(Function(r) r(0)))
-        Assert.Equal("mnukindperson", Scalar(Branch, "SELECT GROUP_CONCAT(mnuname) FROM secmnu"))
+        Assert.Equal("local user,mnukindperson,other program", Scalar(Branch, "SELECT GROUP_CONCAT(mnuname ORDER BY mnuname) FROM secmnu"))
         Assert.Equal("10", Ids(Branch, "kind", "idkind"))
         Click(form.btnsend)
         Assert.Equal("9", Ids(Head, "kindperson", "idkindperson"))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedUsersReceiveLeavesTheBranchUsersAsTheyWere()
+        Exec(Head, "INSERT INTO sec (idprogramitems, idbranch, iduser, fuser) VALUES (1, 2, 1, 'boss')")
+        Menus(Head, "mnukindperson")
+        Menus(Branch, "mnudefstor")
+        Exec(Head, "RENAME TABLE bankuser TO bankuser_away")
+        Try
+            Dim form = Start()
+            form.chkrcvdatebranch.Checked = False
+            Click(form.btnrecvconfig)
+            Assert.Contains("Invalid object name 'bankuser'", form.txtmsg.Text)
+            Assert.Equal("mnudefstor", Scalar(Branch, "SELECT GROUP_CONCAT(mnuname) FROM secmnu"))
+        Finally
+            Exec(Head, "RENAME TABLE bankuser_away TO bankuser")
+        End Try
     End Sub
 
     <Fact>

@@ -8,6 +8,8 @@ Public Class OtherJobsTests
             Exec(db, "INSERT INTO stor (idprogramitems, idbranch, idstor, fstor, fexported) VALUES (1, 2, 1, 'main', 0), (1, 2, 2, 'back', 0)")
         Next
         Exec(Head, "INSERT INTO person (idprogramitems, idbranch, idperson, fperson, fglobal) VALUES (1, 2, 9, 'only here', 0)")
+        Exec(Branch, "INSERT INTO person (idprogramitems, idbranch, idperson, fperson, fglobal) VALUES (1, 2, 10, 'only there', 0)")
+        Exec(Branch, "INSERT INTO stor (idprogramitems, idbranch, idstor, fstor, fexported) VALUES (1, 2, 3, 'only there', 0)")
         Dim form = Start()
         Click(form.btnupdatepersonglobal)
         Assert.Equal("تمت عملية " & form.btnupdatepersonglobal.Text, form.txtmsgrecv.Text)
@@ -15,6 +17,9 @@ Public Class OtherJobsTests
         Assert.Equal("7,8", Ids(Branch, "person", "idperson", "fglobal=1"))
         Assert.Equal("1,2", Ids(Head, "stor", "idstor", "fexported=1"))
         Assert.Equal("1,2", Ids(Branch, "stor", "idstor", "fexported=1"))
+        form.txttimeoutsendrecv.Text = "-1"
+        Click(form.btnupdatepersonglobal)
+        Assert.Contains("Invalid CommandTimeout value -1", form.txtmsgrecv.Text)
     End Sub
 
     <Fact>
@@ -22,7 +27,7 @@ Public Class OtherJobsTests
         Dim form = Start()
         form.txtmsgsend.Text = "before"
         Click(form.btnlastinvoinserver)
-        Assert.Equal("before", form.txtmsgsend.Text)
+        Assert.Equal("", form.txtmsgsend.Text)
         Exec(Head, "INSERT INTO invo_s (idprogramitems, idbranch, idno_s, fdate) VALUES (1, 2, 1, @a), (1, 2, 2, @b), (1, 3, 9, @c)",
                      "@a", New DateTime(2026, 11, 1), "@b", New DateTime(2026, 12, 1), "@c", New DateTime(2026, 12, 9))
         Click(form.btnlastinvoinserver)

@@ -95,4 +95,16 @@ Public Class ReceiveTests
         Assert.Equal("7", Ids(Branch, "invo_transstorbranch", "idno_s", "idbranch=2"))
         Assert.Equal("60", Ids(Branch, "transstorbranch", "idtransstorbranch"))
     End Sub
+
+    <Fact>
+    Public Sub AFailedTransferReceiveIsShownAndKeepsTheOldTransfers()
+        Exec(Head, "INSERT INTO invo_transstorbranch (idprogramitems, idbranch, idno_s) VALUES (1, 3, 6)")
+        Exec(Head, "INSERT INTO transstorbranch (idprogramitems, idbranch, idtransstorbranch, idno_s) VALUES (1, 3, 60, 6)")
+        Exec(Branch, "INSERT INTO invo_transstorbranch (idprogramitems, idbranch, idno_s) VALUES (1, 3, 5)")
+        Exec(Branch, "INSERT INTO transstorbranch (idprogramitems, idbranch, idtransstorbranch, idno_s) VALUES (1, 3, 60, 6)")
+        Dim form = Start()
+        Click(form.btnrecv)
+        Assert.Contains("sub recv Violation of PRIMARY KEY constraint 'PK_transstorbranch'", form.txtmsgrecv.Text)
+        Assert.Equal("5", Ids(Branch, "invo_transstorbranch", "idno_s"))
+    End Sub
 End Class

@@ -42,17 +42,29 @@ Public Class SendTests
     End Sub
 
     <Fact>
+    Public Sub SalesWaitForTheirOwnMenu()
+        BranchRows()
+        Exec(Branch, "DELETE FROM secmnu WHERE mnuname='mnusadr'")
+        Dim form = Start()
+        Click(form.btnsend)
+        Assert.Equal("1,2", Ids(Head, "stor", "idstor"))
+        Assert.Equal("", Ids(Head, "invo_s", "idno_s"))
+    End Sub
+
+    <Fact>
     Public Sub SendAllFirstClearsTheBranchRowsOnTheHeadOffice()
         BranchRows()
         Exec(Branch, "UPDATE invo_s SET fexported=1")
         Exec(Head, "INSERT INTO invo_s (idprogramitems, idbranch, idno_s) VALUES (1, 2, 99), (1, 3, 99)")
         Exec(Head, "INSERT INTO sadr (idprogramitems, idbranch, idsadr, idno_s) VALUES (1, 2, 50, 99)")
+        Exec(Head, "INSERT INTO editedinvo_s (idprogramitems, idbranch) VALUES (1, 2), (1, 3)")
         Dim form = Start()
         form.optallsend.Checked = True
         Click(form.btnsend)
         Assert.Equal(form.btnsend.Text, form.txtmsgsend.Text)
         Assert.Equal("1", Ids(Head, "invo_s", "idno_s", "idbranch=2"))
         Assert.Equal("99", Ids(Head, "invo_s", "idno_s", "idbranch=3"))
+        Assert.Equal("3", Ids(Head, "editedinvo_s", "idbranch"))
         Assert.Equal("1,2", Ids(Head, "sadr", "idsadr"))
     End Sub
 

@@ -21,10 +21,10 @@ Public Class StartTests
         Using connection As New Data.SqlClient.SqlConnection("server=127.0.0.1;User ID=sa;Password=x")
             connection.Open()
             Dim names As New List(Of String)
-            Using reader = New Data.SqlClient.SqlCommand("select name from sys.servers order by name", connection).ExecuteReader()
-                While reader.Read() : names.Add(reader.GetString(0)) : End While
+            Using reader = New Data.SqlClient.SqlCommand("select name, data_source from sys.servers order by name", connection).ExecuteReader()
+                While reader.Read() : names.Add(reader.GetString(0) & " " & reader.GetString(1)) : End While
             End Using
-            Assert.Equal({"linkedbtnrecv", "linkedbtnsend"}, names)
+            Assert.Equal({"linkedbtnrecv 127.0.0.1\SQLMOHSEN", "linkedbtnsend 127.0.0.1\SQLMOHSEN"}, names)
         End Using
     End Sub
 

@@ -41,6 +41,7 @@ Public Class Batch
         Dim statements = Split(sql)
         Dim i = 0
         Dim catchAt = -1, endCatchAt = -1
+        Dim caught As SqlError = Nothing
         While i < statements.Count
             Dim s = statements(i)
             Dim words = Regex.Matches(s, "\w+")
@@ -54,6 +55,8 @@ Public Class Batch
                     i = endCatchAt
                     catchAt = -1
                 ElseIf first = "BEGIN" AndAlso second = "CATCH" OrElse first = "END" Then
+                ElseIf first = "THROW" Then
+                    Throw caught
                 ElseIf first = "IF" Then
                     If Not Condition(s.Substring(words(0).Index + 2)) Then i += 1
                 Else
@@ -63,6 +66,7 @@ Public Class Batch
                 Dim e = If(TypeOf ex Is SqlError, CType(ex, SqlError),
                            If(TypeOf ex Is MySqlException, Translate(CType(ex, MySqlException), target), New SqlError(50000, 16, ex.Message)))
                 If catchAt >= 0 Then
+                    caught = e
                     i = catchAt
                     catchAt = -1
                 Else
@@ -265,10 +269,10 @@ Public Class Batch
                                                            End Function)
         s = Regex.Replace(s, "\b(\w+)\.dbo\.(\w+)\b", "$1.$2")
         s = Regex.Replace(s, "(?<![\w.])dbo\.(\w+)\b", "$1")
-        Dim servers As New StringBuilder("(SELECT 0 AS server_id, CAST('' AS CHAR(128)) AS name FROM DUAL WHERE 1=0")
+        Dim servers As New StringBuilder("(SELECT 0 AS server_id, CAST('' AS CHAR(128)) AS name, CAST('' AS CHAR(4000)) AS data_source FROM DUAL WHERE 1=0")
         Dim n = 1
-        For Each server In LinkedServers.Keys
-            servers.Append(" UNION ALL SELECT " & n & ", '" & server.Replace("'", "''") & "'")
+        For Each server In LinkedServers
+            servers.Append(" UNION ALL SELECT " & n & ", '" & server.Key.Replace("'", "''") & "', '" & server.Value.Replace("\", "\\").Replace("'", "''") & "'")
             n += 1
         Next
         s = Regex.Replace(s, "\bsys\.servers\b", servers.ToString() & ") AS sys_servers", RegexOptions.IgnoreCase)
@@ -387,7 +391,7 @@ Public Class Batch
                 Dim column = Regex.Match(ex.Message, "'(.*)'").Groups(1).Value
                 Return New SqlError(2705, 16, "Column names in each table must be unique. Column name '" & column & "' in table '" & table & "' is specified more than once.")
             Case 1146
-                Return New SqlError(208, 16, "Invalid object name '" & Regex.Match(ex.Message, "'(?:\w+\.)?(.*)'").Groups(1).Value & "'.")
+                Return New SqlError(208, 16, "Invalid object name '" & Regex.Match(ex.Message, "'(?:\w+\.)?([^']*)'").Groups(1).Value & "'.")
             Case 1054
                 Return New SqlError(207, 16, "Invalid column name '" & Regex.Match(ex.Message, "'(.*?)'").Groups(1).Value & "'.")
             Case Else

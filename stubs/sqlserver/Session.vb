@@ -460,7 +460,7 @@ Public Class Reader
         Return part
     End Function
 
-    ''' <summary>The types that Session writes, as a bulk load sends them back, and nvarchar for RPC.</summary>
+    ''' <summary>The types that Session writes, as a bulk load sends them back, and nvarchar and ntext for RPC.</summary>
     Public Function TypeInfo() As TypeInfo
         Dim t As New TypeInfo With {.Type = CByte(Byte1())}
         Select Case t.Type
@@ -468,6 +468,7 @@ Public Class Reader
             Case &H6A, &H6C : t.Length = Byte1() : Byte1() : t.Scale = Byte1()
             Case &HE7 : t.Length = U16() : Skip(5)
             Case &HA5 : t.Length = U16()
+            Case &H63 : Skip(4) : Skip(5)
         End Select
         Return t
     End Function
@@ -490,7 +491,11 @@ Public Class Reader
                                       BitConverter.ToInt32(magnitude, 8), BitConverter.ToInt32(magnitude, 12)).Value
             Case Else
                 Dim raw As Byte()
-                If t.Length = &HFFFF Then
+                If t.Type = &H63 Then
+                    Dim length = BitConverter.ToInt32(Take(4), 0)
+                    If length < 0 Then Return DBNull.Value
+                    raw = Take(length)
+                ElseIf t.Length = &HFFFF Then
                     Dim total = BitConverter.ToUInt64(Take(8), 0)
                     If total = ULong.MaxValue Then Return DBNull.Value
                     Dim all As New MemoryStream()
@@ -505,7 +510,7 @@ Public Class Reader
                     If length = &HFFFF Then Return DBNull.Value
                     raw = Take(length)
                 End If
-                If t.Type = &HE7 Then Return Encoding.Unicode.GetString(raw)
+                If t.Type = &HE7 OrElse t.Type = &H63 Then Return Encoding.Unicode.GetString(raw)
                 Return raw
         End Select
     End Function
