@@ -391,42 +391,42 @@ update kind set [fexported@idbranch]=1 where idkind=1 or idkind>=61 and idkind<=
             Dim str As New System.Text.StringBuilder
             str.AppendLine(chkrecvmaindet.Text)
             If chkrecvmaindet.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
 
             str.AppendLine(chkrecvupdatemain.Text)
             If chkrecvupdatemain.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
             str.AppendLine(chkautorcv.Text)
             If chkautorcv.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
 
             str.AppendLine(chkautosend.Text)
             If chkautosend.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
 
             str.AppendLine(optallrecv.Text)
             If optallrecv.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
             str.AppendLine(optallsend.Text)
             If optallsend.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
 
             str.AppendLine(lblinterevalrecv.Text)
@@ -445,28 +445,28 @@ update kind set [fexported@idbranch]=1 where idkind=1 or idkind>=61 and idkind<=
 
             str.AppendLine(chkusebulkrecv.Text)
             If chkusebulkrecv.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
             str.AppendLine(chkupdaterecv.Text)
             If chkupdaterecv.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
             str.AppendLine(chkupdatesend.Text)
             If chkupdatesend.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
 
             str.AppendLine(chksenddatebranch.Text)
             If chksenddatebranch.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
             str.AppendLine(lblinterevalsend.Text)
             If IsNumeric(txtinterevalsend.Text) Then
@@ -476,9 +476,9 @@ update kind set [fexported@idbranch]=1 where idkind=1 or idkind>=61 and idkind<=
             End If
             str.AppendLine(chksaleonly.Text)
             If chksaleonly.Checked = True Then
-                str.AppendLine(CStr(1))
+                str.AppendLine("1")
             Else
-                str.AppendLine(CStr(0))
+                str.AppendLine("0")
             End If
 
             If str.Length = 0 Then

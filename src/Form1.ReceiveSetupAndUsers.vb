@@ -574,7 +574,7 @@ WHERE NOT EXISTS (
                       ,iduser
                       ,dateentry
                       ,fresturant 
-                      ,freportprinter", "fexported" & CStr(Gidbranch), "", "", "idkind")
+                      ,freportprinter", "fexported" & Gidbranch, "", "", "idkind")
                     ' sec rows are matched on idprogramitems, idbranch and iduser with no
                     ' @idprogramitems filter. Users that exist only locally are kept, because sec
                     ' itself is never deleted.
