@@ -72,42 +72,42 @@ DBCC FREEPROCCACHE; "
             mflds = mflds.Replace(" ", "")
             mflds = mflds.Replace(vbCrLf, "")
             Using cn As SqlConnection = New SqlConnection(remotecomp)
-                Dim sql3 = "SELECT max(@midfld) as maxid,min(@midfld) as minid FROM @mtab @leftjoin "
+                Dim sqlrange = "SELECT max(@midfld) as maxid,min(@midfld) as minid FROM @mtab @leftjoin "
                 ' The not-exported filter applies only with the insert or bulk option. Otherwise
                 ' the range covers every row the join returns.
                 If optinsertrecv.Checked Or chkusebulkrecv.Checked Then
                     If Not mfldexport = "" Then
-                        sql3 &= " where @mdbf." & mfldexport & " is null or @mdbf." & mfldexport & "=0 "
+                        sqlrange &= " where @mdbf." & mfldexport & " is null or @mdbf." & mfldexport & "=0 "
                     End If
                 End If
                 ' @leftjoin is replaced before @idprogramitems and @idbranch so placeholders
                 ' inside the join text are filled as well.
-                sql3 = sql3.Replace("@midfld", midfld)
-                sql3 = sql3.Replace("@mdbf", mdbf)
-                sql3 = sql3.Replace("@mtab", mtab)
-                sql3 = sql3.Replace("@leftjoin", mleftjoin)
-                sql3 = sql3.Replace("@idprogramitems", Gidprogramitems)
-                sql3 = sql3.Replace("@idbranch", Gidbranch)
+                sqlrange = sqlrange.Replace("@midfld", midfld)
+                sqlrange = sqlrange.Replace("@mdbf", mdbf)
+                sqlrange = sqlrange.Replace("@mtab", mtab)
+                sqlrange = sqlrange.Replace("@leftjoin", mleftjoin)
+                sqlrange = sqlrange.Replace("@idprogramitems", Gidprogramitems)
+                sqlrange = sqlrange.Replace("@idbranch", Gidbranch)
                 ' The ids are literals that change each run. RECOMPILE plans for the current
                 ' values and keeps one-off plans out of the cache.
-                sql3 &= " OPTION(RECOMPILE)"
-                Dim command3 As SqlCommand = New SqlCommand(sql3, cn)
+                sqlrange &= " OPTION(RECOMPILE)"
+                Dim commandrange As SqlCommand = New SqlCommand(sqlrange, cn)
                 ' The default is 300 seconds; a numeric text box value overrides it, and 0 means
                 ' no limit.
-                command3.CommandTimeout = 300
+                commandrange.CommandTimeout = 300
                 If IsNumeric(txttimeoutsendrecv.Text) Then
-                    command3.CommandTimeout = CInt(txttimeoutsendrecv.Text)
+                    commandrange.CommandTimeout = CInt(txttimeoutsendrecv.Text)
                 End If
                 cn.Open()
-                Dim reader3 As SqlDataReader = command3.ExecuteReader()
+                Dim readerrange As SqlDataReader = commandrange.ExecuteReader()
                 ' MIN/MAX always return one row. With no matching rows both are NULL and stay 0.
-                If reader3.HasRows Then
-                    reader3.Read()
-                    If Not IsDBNull(reader3.Item("minid")) Then
-                        midfldmin = CLng(reader3.Item("minid"))
+                If readerrange.HasRows Then
+                    readerrange.Read()
+                    If Not IsDBNull(readerrange.Item("minid")) Then
+                        midfldmin = CLng(readerrange.Item("minid"))
                     End If
-                    If Not IsDBNull(reader3.Item("maxid")) Then
-                        midfldmax = CLng(reader3.Item("maxid"))
+                    If Not IsDBNull(readerrange.Item("maxid")) Then
+                        midfldmax = CLng(readerrange.Item("maxid"))
                     End If
                 End If
             End Using
