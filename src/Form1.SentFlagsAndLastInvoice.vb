@@ -21,40 +21,40 @@ Partial Public Class Form1
                 ' Each drop is guarded by a sys.columns check, so a table lacking the column is
                 ' skipped and re-running the batch does nothing.
                 Dim sql As String = "-- kind
-IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.kind') AND name = 'fexported@idbrnach')
-    ALTER TABLE kind DROP COLUMN fexported@idbrnach;
+IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.kind') AND name = 'fexported@idbranch')
+    ALTER TABLE kind DROP COLUMN fexported@idbranch;
 
 -- main
-IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.main') AND name = 'fexported@idbrnach')
-    ALTER TABLE main DROP COLUMN fexported@idbrnach;
+IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.main') AND name = 'fexported@idbranch')
+    ALTER TABLE main DROP COLUMN fexported@idbranch;
 
 -- maincolor
-IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.maincolor') AND name = 'fexported@idbrnach')
-    ALTER TABLE maincolor DROP COLUMN fexported@idbrnach;
+IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.maincolor') AND name = 'fexported@idbranch')
+    ALTER TABLE maincolor DROP COLUMN fexported@idbranch;
 
 -- mainsize
-IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.mainsize') AND name = 'fexported@idbrnach')
-    ALTER TABLE mainsize DROP COLUMN fexported@idbrnach;
+IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.mainsize') AND name = 'fexported@idbranch')
+    ALTER TABLE mainsize DROP COLUMN fexported@idbranch;
 
 -- mainfarz
-IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.mainfarz') AND name = 'fexported@idbrnach')
-    ALTER TABLE mainfarz DROP COLUMN fexported@idbrnach;
+IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.mainfarz') AND name = 'fexported@idbranch')
+    ALTER TABLE mainfarz DROP COLUMN fexported@idbranch;
 
 -- mainunits
-IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.mainunits') AND name = 'fexported@idbrnach')
-    ALTER TABLE mainunits DROP COLUMN fexported@idbrnach;
+IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.mainunits') AND name = 'fexported@idbranch')
+    ALTER TABLE mainunits DROP COLUMN fexported@idbranch;
 
 -- maindet
-IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.maindet') AND name = 'fexported@idbrnach')
-    ALTER TABLE maindet DROP COLUMN fexported@idbrnach;
+IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.maindet') AND name = 'fexported@idbranch')
+    ALTER TABLE maindet DROP COLUMN fexported@idbranch;
 
 -- extracode
-IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.extracode') AND name = 'fexported@idbrnach')
-    ALTER TABLE extracode DROP COLUMN fexported@idbrnach;
+IF EXISTS (SELECT 1 FROM sys.columns WHERE object_id = OBJECT_ID('dbo.extracode') AND name = 'fexported@idbranch')
+    ALTER TABLE extracode DROP COLUMN fexported@idbranch;
 "
-                ' @idbrnach is plain text in the column name rather than a SQL parameter, so
+                ' @idbranch is plain text in the column name rather than a SQL parameter, so
                 ' branch 5 targets the column fexported5 in each table.
-                sql = sql.Replace("@idbrnach", Gidbranch)
+                sql = sql.Replace("@idbranch", Gidbranch)
                 Dim cmd As New SqlCommand(sql, consvr)
                 cmd.CommandTimeout = 300
                 ' A numeric entry replaces the 300-second default.
